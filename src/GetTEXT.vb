@@ -27,8 +27,8 @@ Public Class GetTEXT
             ' current token.
             If isNotIP(tmpChr(y)) = True Then
                 NumCounter = 0
-                ' A candidate is accepted only when a separator follows it, so an address at the
-                ' very end of the message returns "".
+                ' A candidate is accepted when a separator follows it, or at the end of the text
+                ' (checked after the loop).
                 If dotcounter = 4 Then
                     valid = True
                     Exit For
@@ -84,7 +84,7 @@ Public Class GetTEXT
                 End If
             End If
         Next y
-        If valid = True Then
+        If valid = True OrElse dotcounter = 4 Then
             Return result
         End If
         result = ""

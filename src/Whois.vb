@@ -66,7 +66,7 @@ Public Class Whois
 
         TimeOut = 30
 
-        strResult_Pre = PreSearch(m_destinationIP, evtLog, HopNumber, TimeOut)
+        strResult_Pre = PreSearch(m_destinationIP, evtLog, TimeOut, HopNumber)
         strResult_Pre = WebUtility.HtmlEncode(strResult_Pre)
         strResult_Pre = strResult_Pre.Replace(Chr(13) + Chr(10), "<BR>")
         strResult = "<HTML>" & _
