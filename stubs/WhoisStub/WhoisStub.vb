@@ -53,9 +53,9 @@ Public Module WhoisStub
                 If Array.IndexOf(New String() {"searchtext", "queryinput", "qr", "key"}, keyValue(0)) >= 0 Then address = keyValue(1)
             Next
             Dim record As String = "No match found for " & address
+            Dim number As Long = ToNumber(address)
             For Each line As String In ranges
                 Dim field() As String = line.Split(ControlChars.Tab)
-                Dim number As Long = ToNumber(address)
                 If number >= ToNumber(field(0)) AndAlso number <= ToNumber(field(1)) Then
                     record = field(3)
                     Exit For
