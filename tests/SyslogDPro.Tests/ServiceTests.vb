@@ -28,6 +28,9 @@ Public Class ServiceTests
 
     Private LocalIP As String
 
+    ' The path Config.Load_Conf opens.
+    Private Shared ReadOnly SettingsPath As String = Environment.GetFolderPath(Environment.SpecialFolder.System) & "\Syslog_D_Pro設定ファイル.txt"
+
     ''' <summary>
     ''' Settings as Config.vb reads them: keyword 1 "Failed password", keyword 3 "segfault",
     ''' keyword 16 "error".
@@ -36,7 +39,7 @@ Public Class ServiceTests
         Dim lines(29) As String
         lines(0) = "0" : lines(1) = localIP : lines(2) = "1024" : lines(5) = listPath : lines(6) = keyExistence
         lines(10) = "Failed password" : lines(12) = "segfault" : lines(25) = "error"
-        File.WriteAllText(Environment.GetFolderPath(Environment.SpecialFolder.System) & "\Syslog_D_Pro設定ファイル.txt", String.Join(vbLf, lines.Take(count)) & vbLf)
+        File.WriteAllText(SettingsPath, String.Join(vbLf, lines.Take(count)) & vbLf)
     End Sub
 
     ''' <summary>
@@ -46,7 +49,7 @@ Public Class ServiceTests
     Private Function StartService(ByVal localIP As String, ByVal keyExistence As String, Optional ByVal listPath As String = "") As TestService
         Me.LocalIP = localIP
         Environment.SetEnvironmentVariable("MONO_EVENTLOG_TYPE", "local:" & NewFolder())
-        File.Delete(Environment.GetFolderPath(Environment.SpecialFolder.System) & "\Syslog_D_Pro設定ファイル.txt")
+        File.Delete(SettingsPath)
         If localIP <> "" Then WriteSettings(localIP, keyExistence, listPath)
         Dim service As New TestService
         service.Start()
@@ -160,11 +163,12 @@ Public Class ServiceTests
         StartService("127.0.0.17", "False", list)
         Send("<13>sshd: Failed password; Connection closed by 127.0.0.9" & vbLf)
         Dim deadline As Date = Now.AddSeconds(30)
-        Do Until File.Exists(report) AndAlso File.ReadAllText(report, Encoding.GetEncoding("iso-2022-jp")).EndsWith("<BR>")
+        Dim text As String = ""
+        Do Until text.EndsWith("<BR>")
             Assert.True(Now < deadline, "no report")
             Thread.Sleep(100)
+            If File.Exists(report) Then text = File.ReadAllText(report, Encoding.GetEncoding("iso-2022-jp"))
         Loop
-        Dim text As String = File.ReadAllText(report, Encoding.GetEncoding("iso-2022-jp"))
         Assert.Contains("[ Result of NSLookup ]", text)
         Assert.Contains("[ Result of Traceroute ]", text)
         Assert.Contains("／／／ Whois result ／／／", text)
