@@ -45,6 +45,7 @@ Public Class Config
             ' path, so check ConfigStat first.
             ConfArray(0) = 1
             ConfArray(5) = ex.ToString()
+            If tmpFST IsNot Nothing Then tmpFST.Close()
         End Try
     End Sub
     ''' <summary>

@@ -34,6 +34,8 @@ Public Class SearchThread
             Dim sr As New StreamReader(fs)
             Dim tate As String
             tate = sr.ReadToEnd
+            sr.close()
+            fs.Close()
 
             ' After the final LF, Split leaves an empty last element, so Length - 2 picks the last
             ' full line. A file with fewer than two elements gives index -1, which throws and is
@@ -41,8 +43,6 @@ Public Class SearchThread
             Dim catdata() As String = tate.Split(ControlChars.Lf)
             Dim kazu As Integer = catdata.Length
             Broken_IP = catdata.GetValue(catdata.Length - 2)
-            sr.close()
-            fs.Close()
 
 
             Dim whoisSearcher As Whois

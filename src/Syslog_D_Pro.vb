@@ -131,6 +131,7 @@ Public Class Syslog_D_Pro
         Catch ex As Exception
             ' ネットワーク関連で例外発生
             EventLog1.WriteEntry("指定されたIPアドレスのSyslog受信用ポート（514番）を確保できませんでした。既に他のアプリケーションで使用されている可能性があります。" + ex.ToString, EventLogEntryType.Error, 2003)
+            s.Close()
             Exit Sub
         End Try
 
@@ -273,6 +274,7 @@ Public Class Syslog_D_Pro
 
 
                 '' Ex.ToStringが見える様にした
+                Array.Clear(ByteBuffer, 0, ByteBuffer.Length)
                 EventLog1.WriteEntry(ex.ToString, EventLogEntryType.Error, 2010)
 
 

@@ -277,7 +277,7 @@ Public Class Whois
         Dim tmpline As String
         list = Gwhois.Split(CChar(Chr(10)))
 
-        Do While True
+        Do While x < list.Length
             tmpline = CStr(list.GetValue(x))
             If tmpline Like twoOctet & "*" Then
                 over = CStr(list.GetValue(x))
@@ -438,7 +438,7 @@ Public Class Whois
 
             Dim k As Integer = 0
             Do
-                If input Like "*" & CStr(k) Then
+                If input Like "*" & CStr(k) AndAlso Not input Like "*[!.0-9]*" Then
                     inputData = 1
                 End If
                 k = k + 1
@@ -471,9 +471,11 @@ Public Class Whois
                 End If
 
             Catch Exc As Exception
+                Throw
             End Try
 
         Catch Exc As Exception
+            Throw
         End Try
 
         Return Returnip

@@ -22,6 +22,7 @@ Public Class WhoisTests
     <InlineData("202.12.29.1", "http://www.apnic.net/", "netname: EXAMPLE-AP-NET")>
     <InlineData("193.0.0.5", "http://www.ripe.net/", "netname: EXAMPLE-RIPE-NET")>
     <InlineData("200.3.12.7", "http://lacnic.net/", "owner: Example LACNIC Net")>
+    <InlineData("10.0.0.1", "http://ws.arin.net/", "No match found for 10.0.0.1")>
     Public Sub WhoisReadsTheRegistryThatIanaNames(ByVal address As String, ByVal site As String, ByVal record As String)
         UseStub()
         Dim page As String = New Whois().Whois(address, Nothing)
