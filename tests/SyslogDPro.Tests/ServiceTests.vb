@@ -75,7 +75,16 @@ Public Class ServiceTests
     End Sub
 
     Private Function Entries() As List(Of EventLogEntry)
-        Return New EventLog("Syslog_D LOG").Entries.Cast(Of EventLogEntry)().ToList()
+        Dim attempt As Integer = 0
+        Do
+            Try
+                Return New EventLog("Syslog_D LOG").Entries.Cast(Of EventLogEntry)().ToList()
+            Catch ex As NullReferenceException When attempt < 20
+                ' Mono reads an entry that the service is still writing as Nothing; read again.
+                attempt += 1
+                Thread.Sleep(50)
+            End Try
+        Loop
     End Function
 
     ''' <summary>
