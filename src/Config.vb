@@ -18,7 +18,6 @@ Public Class Config
     Public Sub Load_Conf(ByRef instance As Config)
         '___________________________________________LocalVariables_______________________________________________________
         Dim counter As Int16    'for loop's conter*DO_NOT_USE_AS_boolean_VAL
-        Dim tmpStr As String    '*DO_NOT_USE_AS_boolean_VAL
         Dim temStr2 As String
         Dim tmpFSR As System.IO.StreamReader
         Dim tmpFST As System.IO.Stream
@@ -33,8 +32,7 @@ Public Class Config
             ' Lines are split on LF only, so with CRLF line ends each value keeps its trailing CR.
             ArrayTemp = temStr2.Split((Microsoft.VisualBasic.Chr(10)))
             Do Until counter >= 30
-                tmpStr = ArrayTemp(counter)
-                ConfArray(counter) = tmpStr.ToString()
+                ConfArray(counter) = ArrayTemp(counter)
                 counter += 1
             Loop
             tmpFSR.Close()

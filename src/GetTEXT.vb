@@ -10,7 +10,6 @@ Public Class GetTEXT
     Public Function rIP_GET(ByRef rcvStr As String) As String   'assetion = true
         '==============================local_ variables==========
         Dim tmpChr() As Char = rcvStr.ToCharArray()
-        Dim strLen As Integer
         Dim y As Integer
         ' beatZero is set by a separator. A digit can start a new candidate only right after one,
         ' so digits at the very start of the message are skipped.

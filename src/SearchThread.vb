@@ -41,7 +41,6 @@ Public Class SearchThread
             ' full line. A file with fewer than two elements gives index -1, which throws and is
             ' logged as 2006.
             Dim catdata() As String = tate.Split(ControlChars.Lf)
-            Dim kazu As Integer = catdata.Length
             Broken_IP = catdata.GetValue(catdata.Length - 2)
 
 

@@ -137,7 +137,7 @@ Public Class Syslog_D_Pro
 
         ' An error in one pass is logged as 2010 and receiving goes on.
         While (True)
-            Dim i, j, n, k As Integer
+            Dim j, n, k As Integer
             Dim Key_Existence As Boolean = False
 
             Try

@@ -105,7 +105,6 @@ Public Class Trace
         Dim byICMPSize As Byte = 32
 
         Dim byBuffer(255) As Byte
-        Dim intLastError As Integer = 0
         Dim shtIdentifier As Short = 0
 
         Try
@@ -168,10 +167,8 @@ Public Class Trace
 
                         '-------------------------------------
                         Dim TimeFromIP As String = ""
-                        Dim ResptimePattern As String
                         Dim StartBoundary As Integer
 
-                        ResptimePattern = "&h"          ''0x"
                         StartBoundary = 12          'string value: 12はIPの開始位置
 
                         Try

@@ -220,10 +220,8 @@ Public Class Whois
 
         Dim index As Integer
         Dim twoOctet As String = ""
-        Dim i As Integer = 0
         Dim x As Integer = 0
         Dim list As Array
-        Dim Result_ As String = ""
 
         '変数初期化
         Dim over As String = ""
@@ -280,7 +278,7 @@ Public Class Whois
         Do While x < list.Length
             tmpline = CStr(list.GetValue(x))
             If tmpline Like twoOctet & "*" Then
-                over = CStr(list.GetValue(x))
+                over = tmpline
                 Exit Do
             End If
             x = x + 1
