@@ -30,7 +30,7 @@ Public Class Config
             counter = 0
             temStr2 = tmpFSR.ReadToEnd()
             ' Lines are split on LF only, so with CRLF line ends each value keeps its trailing CR.
-            ArrayTemp = temStr2.Split((Microsoft.VisualBasic.Chr(10)))
+            ArrayTemp = temStr2.Split(ControlChars.Lf)
             Do Until counter >= 30
                 ConfArray(counter) = ArrayTemp(counter)
                 counter += 1

@@ -20,7 +20,7 @@ Public Class DBcheck
             tmpFSR = New StreamReader(tmpFST)
             ArrayPosit = 0
             ReadedStr = tmpFSR.ReadToEnd()
-            tmpStrArray = ReadedStr.Split(New Char() {Microsoft.VisualBasic.ChrW(10)})
+            tmpStrArray = ReadedStr.Split(ControlChars.Lf)
             Do Until tmpStrArray.GetLength(0) <= ArrayPosit
                 ' Exact, case-sensitive match. A line ending in CR will not equal the address.
                 If rIP = CStr(tmpStrArray.GetValue(ArrayPosit)) Then
@@ -49,7 +49,7 @@ Public Class DBcheck
             tmpFST = File.Open(cDB, FileMode.Append, FileAccess.Write, FileShare.ReadWrite)
             tmpFSW = New StreamWriter(tmpFST)
             ' The LF terminator is what Search splits on.
-            tmpFSW.Write(rIP & Chr(10))
+            tmpFSW.Write(rIP & vbLf)
             tmpFSW.Close()
             tmpFST.Close()
         Catch ex As Exception

@@ -151,8 +151,8 @@ Public Class Syslog_D_Pro
                 ' after every pass. A final LF is dropped: "abc" LF followed by zeros gives k = 3.
                 ' An all-zero buffer gives k = 0 and an empty FirstBuffer.
                 For n = ((ByteBuffer.Length) - 1) To 0 Step -1
-                    If Chr(ByteBuffer.GetValue(n)) <> Chr("&H" & "00") Then
-                        If Chr(ByteBuffer.GetValue(n)) = Chr("&H" & "0a") Then
+                    If Chr(ByteBuffer(n)) <> ControlChars.NullChar Then
+                        If Chr(ByteBuffer(n)) = ControlChars.Lf Then
                             k = n
                             Exit For
                         End If

@@ -144,7 +144,7 @@ Public Class Trace
             '------------------------------------
             ' データ部に適当なデータをコピー 
             Dim i As Integer
-            For i = 8 To byICMPSize - 1
+            For i = bufferHeaderSize To byICMPSize - 1
                 byData_Body(i) = Convert.ToByte(i Mod 8)
             Next
 
@@ -187,10 +187,10 @@ Public Class Trace
 
                         If HostName = "NSLookup3: (Error)" Then
                             Return "Time Exceeded! Reported from  " & _
-                            Chr(9) & _
+                            vbTab & _
                             "Address: " & _
                             TimeFromIP & _
-                            Chr(9) & _
+                            vbTab & _
                             "HostName: (failed or no name)"
                         Else
                             Return "Time Exceeded! Reported from  " & _

@@ -68,7 +68,7 @@ Public Class Whois
 
         strResult_Pre = PreSearch(m_destinationIP, evtLog, TimeOut, HopNumber)
         strResult_Pre = WebUtility.HtmlEncode(strResult_Pre)
-        strResult_Pre = strResult_Pre.Replace(Chr(13) + Chr(10), "<BR>")
+        strResult_Pre = strResult_Pre.Replace(vbCrLf, "<BR>")
         strResult = "<HTML>" & _
                     "<HEAD><TITLE>Syslog_D Pro  Result</TITLE>" & _
                     "<META http-equiv=" & _
@@ -151,7 +151,7 @@ Public Class Whois
 
         '---------------------------------------
         'NSLOOKコール
-        wHOSTNAME = "[ Result of NSLookup ]" & Chr(13) + Chr(10)
+        wHOSTNAME = "[ Result of NSLookup ]" & vbCrLf
 
         Try
             checkInput(m_sourceIP)
@@ -164,7 +164,7 @@ Public Class Whois
             HOSTAddress = ip '成功したIP
             strNslook.SourceIP = ip
             HOSTNAME = strNslook.Nslookup3(ip)
-            wHOSTNAME = wHOSTNAME & Chr(13) + Chr(10) + HOSTNAME + Chr(13) + Chr(10)
+            wHOSTNAME = wHOSTNAME & vbCrLf + HOSTNAME + vbCrLf
 
         Catch ex As Exception
             wHOSTNAME = wHOSTNAME & ex.ToString
@@ -173,7 +173,7 @@ Public Class Whois
 
         '---------------------------------------
         'TRACEROUTEコール
-        wHOSTNAME = wHOSTNAME + Chr(13) + Chr(10) + "[ Result of Traceroute ]" & Chr(13) + Chr(10)
+        wHOSTNAME = wHOSTNAME + vbCrLf + "[ Result of Traceroute ]" & vbCrLf
 
         Dim tempStr As String = "Time"  'tempstr --> tempStr　文字列として
 
@@ -194,9 +194,9 @@ Public Class Whois
 
                 tempStr = strTracer.DoTrace
                 If i < 10 Then
-                    wHOSTNAME = wHOSTNAME & " " & i & ") " & tempStr & Chr(13) + Chr(10)
+                    wHOSTNAME = wHOSTNAME & " " & i & ") " & tempStr & vbCrLf
                 Else
-                    wHOSTNAME = wHOSTNAME & i & ") " & tempStr & Chr(13) + Chr(10)
+                    wHOSTNAME = wHOSTNAME & i & ") " & tempStr & vbCrLf
                 End If
 
                 strTracer.dispose()
@@ -273,7 +273,7 @@ Public Class Whois
         'レスポンスよりwhoisを抜き出す
 
         Dim tmpline As String
-        list = Gwhois.Split(CChar(Chr(10)))
+        list = Gwhois.Split(ControlChars.Lf)
 
         Do While x < list.Length
             tmpline = CStr(list.GetValue(x))
@@ -463,7 +463,7 @@ Public Class Whois
             Try
                 If hostentry.AddressList IsNot Nothing Then
                     'Rev.2.0
-                    ipaddressLIST = CType(hostentry.AddressList.GetValue(0), IPAddress)
+                    ipaddressLIST = hostentry.AddressList(0)
                     Returnip = ipaddressLIST.ToString
                 ElseIf hostentry.AddressList Is Nothing Then
                 End If
