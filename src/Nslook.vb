@@ -1,5 +1,5 @@
-Imports system.Net
-Imports system.Net.sockets
+Imports System.Net
+Imports System.Net.Sockets
 
 
 Public Class Nslook

@@ -34,7 +34,7 @@ Public Class SearchThread
             Dim sr As New StreamReader(fs)
             Dim tate As String
             tate = sr.ReadToEnd
-            sr.close()
+            sr.Close()
             fs.Close()
 
             ' After the final LF, Split leaves an empty last element, so Length - 2 picks the last
