@@ -18,7 +18,7 @@ Public Class Config
     Public Sub Load_Conf(ByRef instance As Config)
         '___________________________________________LocalVariables_______________________________________________________
         Dim counter As Int16    'for loop's conter*DO_NOT_USE_AS_boolean_VAL
-        Dim temStr2 As String
+        Dim fileText As String
         Dim tmpFSR As System.IO.StreamReader
         Dim tmpFST As System.IO.Stream
         Dim ArrayTemp As System.Array
@@ -28,9 +28,9 @@ Public Class Config
             tmpFST = System.IO.File.Open(System.Environment.GetFolderPath(System.Environment.SpecialFolder.System) & "\Syslog_D_Pro設定ファイル.txt", System.IO.FileMode.Open)
             tmpFSR = New System.IO.StreamReader(tmpFST)
             counter = 0
-            temStr2 = tmpFSR.ReadToEnd()
+            fileText = tmpFSR.ReadToEnd()
             ' Lines are split on LF only, so with CRLF line ends each value keeps its trailing CR.
-            ArrayTemp = temStr2.Split(ControlChars.Lf)
+            ArrayTemp = fileText.Split(ControlChars.Lf)
             Do Until counter >= 30
                 ConfArray(counter) = ArrayTemp(counter)
                 counter += 1

@@ -32,16 +32,16 @@ Public Class SearchThread
             ' writing.
             Dim fs As Stream = System.IO.File.Open(cDBpath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim sr As New StreamReader(fs)
-            Dim tate As String
-            tate = sr.ReadToEnd
+            Dim listText As String
+            listText = sr.ReadToEnd
             sr.Close()
             fs.Close()
 
             ' After the final LF, Split leaves an empty last element, so Length - 2 picks the last
             ' full line. A file with fewer than two elements gives index -1, which throws and is
             ' logged as 2006.
-            Dim catdata() As String = tate.Split(ControlChars.Lf)
-            Broken_IP = catdata.GetValue(catdata.Length - 2)
+            Dim lines() As String = listText.Split(ControlChars.Lf)
+            Broken_IP = lines.GetValue(lines.Length - 2)
 
 
             Dim whoisSearcher As Whois

@@ -114,12 +114,12 @@ Public Class Syslog_D_Pro
         ''ソケットを生成する
         Dim s As New Socket(AddressFamily.InterNetwork, SocketType.Dgram, ProtocolType.Udp)
 
-        Dim celp As IPEndPoint
+        Dim localEndPoint As IPEndPoint
         '# 待ち受け用のローカルエンドポイントを設定する
         Try
-            ' If this fails, celp stays Nothing. Bind then throws, which logs 2003 and ends the
-            ' thread.
-            celp = GetLocalEndpoint(Conf.LocalIP)
+            ' If this fails, localEndPoint stays Nothing. Bind then throws, which logs 2003 and ends
+            ' the thread.
+            localEndPoint = GetLocalEndpoint(Conf.LocalIP)
         Catch ex As Exception
             ' ネットワーク関連で例外発生
             EventLog1.WriteEntry("設定ファイルで指定されたIPアドレスを取得できませんでした。IPアドレスに誤りがないか確認してみてください" + ex.ToString, EventLogEntryType.Error, 2002)
@@ -127,7 +127,7 @@ Public Class Syslog_D_Pro
 
         '# ローカルエンドポイントにバインドする
         Try
-            s.Bind(celp)
+            s.Bind(localEndPoint)
         Catch ex As Exception
             ' ネットワーク関連で例外発生
             EventLog1.WriteEntry("指定されたIPアドレスのSyslog受信用ポート（514番）を確保できませんでした。既に他のアプリケーションで使用されている可能性があります。" + ex.ToString, EventLogEntryType.Error, 2003)

@@ -143,7 +143,7 @@ Public Class Whois
                         'RESULTSEARCH --> PreSearch　NSLookup + Traceroute対応処理
 
         Dim ip As String
-        Dim wHOSTNAME As String
+        Dim report As String
         Dim strTracer As Trace     'TR --> strTracer
         Dim strNslook As Nslook         'NSLOOK --> strNslook　nslookモジュール
 
@@ -151,7 +151,7 @@ Public Class Whois
 
         '---------------------------------------
         'NSLOOKコール
-        wHOSTNAME = "[ Result of NSLookup ]" & vbCrLf
+        report = "[ Result of NSLookup ]" & vbCrLf
 
         Try
             checkInput(m_sourceIP)
@@ -164,16 +164,16 @@ Public Class Whois
             HOSTAddress = ip '成功したIP
             strNslook.SourceIP = ip
             HOSTNAME = strNslook.Nslookup3(ip)
-            wHOSTNAME = wHOSTNAME & vbCrLf + HOSTNAME + vbCrLf
+            report = report & vbCrLf + HOSTNAME + vbCrLf
 
         Catch ex As Exception
-            wHOSTNAME = wHOSTNAME & ex.ToString
+            report = report & ex.ToString
         End Try
         '---------------------------------------
 
         '---------------------------------------
         'TRACEROUTEコール
-        wHOSTNAME = wHOSTNAME + vbCrLf + "[ Result of Traceroute ]" & vbCrLf
+        report = report + vbCrLf + "[ Result of Traceroute ]" & vbCrLf
 
         Dim tempStr As String = "Time"  'tempstr --> tempStr　文字列として
 
@@ -183,7 +183,7 @@ Public Class Whois
         Try
             While tempStr Like "Time*" OrElse tempStr Like "Request*"
                 If k > Limit - 1 Then
-                    wHOSTNAME = wHOSTNAME & "----- Interrupted by Limit of Hops -----"
+                    report = report & "----- Interrupted by Limit of Hops -----"
                     Exit While
                 End If
 
@@ -194,9 +194,9 @@ Public Class Whois
 
                 tempStr = strTracer.DoTrace
                 If i < 10 Then
-                    wHOSTNAME = wHOSTNAME & " " & i & ") " & tempStr & vbCrLf
+                    report = report & " " & i & ") " & tempStr & vbCrLf
                 Else
-                    wHOSTNAME = wHOSTNAME & i & ") " & tempStr & vbCrLf
+                    report = report & i & ") " & tempStr & vbCrLf
                 End If
 
                 strTracer.dispose()
@@ -204,11 +204,11 @@ Public Class Whois
                 k = k + 1
             End While
         Catch ex As Exception
-            wHOSTNAME = wHOSTNAME & ex.ToString
+            report = report & ex.ToString
         End Try
         '---------------------------------------
 
-        Return wHOSTNAME
+        Return report
 
     End Function
 #End Region
@@ -219,12 +219,12 @@ Public Class Whois
     (ByVal m_input As String) As String
 
         Dim index As Integer
-        Dim twoOctet As String = ""
+        Dim firstOctet As String = ""
         Dim x As Integer = 0
         Dim list As Array
 
         '変数初期化
-        Dim over As String = ""
+        Dim ianaLine As String = ""
 
         checkInput(m_input)
 
@@ -242,15 +242,15 @@ Public Class Whois
         While True
 
             If str.Substring(index, 1) = "." Then
-                If twoOctet.Length = 1 Then
-                    twoOctet = twoOctet.Insert(0, "00")
-                ElseIf twoOctet.Length = 2 Then
-                    twoOctet = twoOctet.Insert(0, "0")
+                If firstOctet.Length = 1 Then
+                    firstOctet = firstOctet.Insert(0, "00")
+                ElseIf firstOctet.Length = 2 Then
+                    firstOctet = firstOctet.Insert(0, "0")
                 End If
                 Exit While
             End If
 
-            twoOctet = twoOctet & str.Substring(index, 1)
+            firstOctet = firstOctet & str.Substring(index, 1)
             index = index + 1
 
         End While
@@ -277,15 +277,15 @@ Public Class Whois
 
         Do While x < list.Length
             tmpline = CStr(list.GetValue(x))
-            If tmpline Like twoOctet & "*" Then
-                over = tmpline
+            If tmpline Like firstOctet & "*" Then
+                ianaLine = tmpline
                 Exit Do
             End If
             x = x + 1
 
         Loop
 
-        Return over
+        Return ianaLine
 
     End Function
 
